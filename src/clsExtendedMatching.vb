@@ -44,8 +44,12 @@ Public Class clsExtendedMatching
         ssSearchStyleOutlook
     End Enum
 
-    Public Declare Function QueryPerformanceCounter Lib "Kernel32.dll" (ByRef perfcount As Long) As Long
-    Public Declare Function QueryPerformanceFrequency Lib "Kernel32.dll" (ByRef freq As Long) As Long
+    Public Shared Function QueryPerformanceCounter(ByRef perfcount As Long) As Long
+        perfcount = Stopwatch.GetTimestamp() : Return 1
+    End Function
+    Public Shared Function QueryPerformanceFrequency(ByRef freq As Long) As Long
+        freq = Stopwatch.Frequency : Return 1
+    End Function
 
     Public Sub New(ByVal strForm As String)
         FromForm = strForm

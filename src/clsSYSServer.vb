@@ -120,7 +120,7 @@ Public Function GetDataTable_SYS(ByVal strSQL As String, ByRef dtData As DataTab
     ds = New DataSet()
     ' The open ADO recordset is copied into a new DataSet table named RClickItems, and dtData
     ' receives that table through its ByRef parameter.
-    dta.Fill(ds, rs, "RClickItems")
+    ds.Tables.Add(clsDataServer.RecordsetToTable(rs, "RClickItems"))
     dtData = ds.Tables(0)
     Return True
 
