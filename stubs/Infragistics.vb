@@ -39,7 +39,18 @@ Namespace Infragistics.Win
   End Class
 
   Public Class Appearance
+    ' Grids draw again when a colour changes.
+    Friend Shared Event Changed()
+    Private m_BackColor As Color
     Public Property BackColor As Color
+      Get
+        Return m_BackColor
+      End Get
+      Set(ByVal value As Color)
+        m_BackColor = value
+        RaiseEvent Changed()
+      End Set
+    End Property
     Public Property BackColor2 As Color
     Public Property BorderColor As Color
     Public Property ForeColor As Color
@@ -611,7 +622,9 @@ Namespace Infragistics.Win.UltraWinGrid
       End With
       Controls.Add(m_View)
       AddHandler m_View.CurrentCellChanged, Sub() If Not m_Showing AndAlso m_View.CurrentRow IsNot Nothing Then ActiveRow = DirectCast(m_View.CurrentRow.Tag, UltraGridRow)
-      AddHandler m_View.CellDoubleClick, Sub(s, e) If e.RowIndex >= 0 Then RaiseEvent DoubleClickRow(Me, New DoubleClickRowEventArgs(RowAt(e.RowIndex)))
+      AddHandler m_View.CellDoubleClick, AddressOf View_CellDoubleClick
+      AddHandler m_View.CellPainting, AddressOf View_CellPainting
+      AddHandler Appearance.Changed, AddressOf m_View.Invalidate
       AddHandler m_View.KeyDown, Sub(s, e) OnKeyDown(e)
       AddHandler m_View.KeyPress, Sub(s, e) OnKeyPress(e)
       AddHandler m_View.MouseUp, Sub(s, e) OnMouseUp(e)
@@ -727,7 +740,6 @@ Namespace Infragistics.Win.UltraWinGrid
         vc.HeaderText = col.Header.Caption
         vc.Visible = Not col.Hidden
         vc.DisplayIndex = Math.Min(col.Position, m_View.Columns.Count - 1)
-        vc.HeaderCell.Style.BackColor = col.Header.Appearance.BackColor
         vc.HeaderCell.SortGlyphDirection = If(band.SortedColumns.Contains(col), If(col.SortDescending, SortOrder.Descending, SortOrder.Ascending), SortOrder.None)
       Next
       m_Showing = False
@@ -764,6 +776,24 @@ Namespace Infragistics.Win.UltraWinGrid
       Dim firstCol = band.Columns.Where(Function(c) Not c.Hidden).OrderBy(Function(c) c.Position).FirstOrDefault()
       If index >= 0 AndAlso firstCol IsNot Nothing Then m_View.CurrentCell = m_View.Rows(index).Cells(firstCol.Index)
       m_Showing = False
+    End Sub
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+      RemoveHandler Appearance.Changed, AddressOf m_View.Invalidate
+      MyBase.Dispose(disposing)
+    End Sub
+
+    ' A double click activates the row under the mouse, then reports it.
+    Private Sub View_CellDoubleClick(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs)
+      If e.RowIndex < 0 Then Return
+      ActiveRow = RowAt(e.RowIndex)
+      RaiseEvent DoubleClickRow(Me, New DoubleClickRowEventArgs(RowAt(e.RowIndex)))
+    End Sub
+
+    Private Sub View_CellPainting(ByVal sender As Object, ByVal e As DataGridViewCellPaintingEventArgs)
+      If e.RowIndex <> -1 OrElse e.ColumnIndex < 0 OrElse DisplayLayout.Bands.Count = 0 Then Return
+      Dim back = DisplayLayout.Bands(0).Columns(e.ColumnIndex).Header.Appearance.BackColor
+      If Not back.IsEmpty Then e.CellStyle.BackColor = back
     End Sub
 
     Private Function RowAt(ByVal index As Integer) As UltraGridRow
