@@ -1023,19 +1023,19 @@ Proc_Error:
     On Error Resume Next
 
 
-    If e.KeyValue = System.Windows.Forms.Keys.A And e.Control = True Then
+    If e.KeyCode = System.Windows.Forms.Keys.A And e.Control = True Then
 
       Me.UltraGrid1.Selected.Rows.AddRange(CType(Me.UltraGrid1.Rows.All, Infragistics.Win.UltraWinGrid.UltraGridRow()))
 
     End If
 
-    If e.KeyValue = Keys.F10 And e.Shift Then
+    If e.KeyCode = Keys.F10 And e.Shift Then
       intPassingID = CType(Me.UltraGrid1.ActiveRow.Cells(strColumnID).Value, Integer)
       Exit Sub
     End If
 
     REM Ctrl - F for repetitive searches
-    If e.KeyValue = System.Windows.Forms.Keys.F And e.Control = True Then
+    If e.KeyCode = System.Windows.Forms.Keys.F And e.Control = True Then
       If e.Control = True Then
         strSearch = InputBox("Find What?", strGridName, strSearch)
       End If

@@ -153,9 +153,7 @@ Public Class JobTests
   Public Sub FindSelectsRowsAndKeysSelectAll()
     Dim h = Open()
     Using d As New Dialogs("KITCHEN")
-      Console.WriteLine("direct=" & InputBox("x", "y", "z"))
       h.Key(Keys.F Or Keys.Control)
-      Console.WriteLine(String.Join("|", d.Seen) & " " & h.Ctl.passGridName)
     End Using
     Assert.Equal("Abner Kitchen", h.Ctl.GetCellValue("AgencyName"))
     h.Key(Keys.F10 Or Keys.Shift)
