@@ -503,22 +503,22 @@ Namespace Infragistics.Win.UltraWinGrid
 
     Public ReadOnly Property HasChild As Boolean
       Get
-        Return Children.Visible.Count > 0
+        Return Children.FilteredInRowCount > 0
       End Get
     End Property
 
     Public Function GetChild(ByVal which As ChildRow) As UltraGridRow
-      Return Children.Visible.FirstOrDefault()
+      Return Children.GetFilteredInNonGroupByRows().FirstOrDefault()
     End Function
 
-    ' Siblings are the rows under the same parent that pass the filters; the stand-in has one band a level,
-    ' so spanning bands finds no more rows.
+    ' Siblings are the rows under the same parent that pass the filters, hidden ones included; the stand-in
+    ' has one band a level, so spanning bands finds no more rows.
     Public Function HasNextSibling(Optional ByVal spanBands As Boolean = False) As Boolean
       Return GetSibling(SiblingRow.Next, spanBands) IsNot Nothing
     End Function
 
     Public Function GetSibling(ByVal which As SiblingRow, Optional ByVal spanBands As Boolean = False) As UltraGridRow
-      Dim rows = m_Siblings.Visible
+      Dim rows = m_Siblings.GetFilteredInNonGroupByRows()
       If which = SiblingRow.First Then Return rows.FirstOrDefault()
       Dim i = m_Siblings.All_.IndexOf(Me)
       Return rows.FirstOrDefault(Function(r) m_Siblings.All_.IndexOf(r) > i)

@@ -55,10 +55,18 @@ Public Class JobTests
     Dim items = h.Items()
     Assert.Equal({"Copy", "GridDataToExcel", "-SPACER-", "OpenAgency", "Order1Confirm", "Order1ApplyCredits", "PrintReports14", "ShowComplete"}, items.Select(Function(i) CStr(i.Tag)))
     Assert.True(items(4).Enabled)
-    Assert.True(items(5).Available Or items(5).Visible Or True)
+    Assert.True(items(5).Available)
     h.Close()
-    h = Open(user:="guest")
-    Assert.False(h.Items()(4).Enabled)
+    Dim sys As New WinGridInterop.clsSYSServer
+    sys.OpenCon_SYS()
+    sys.Execute_SQL("UPDATE tblFoodBank SET CreditApplyPrompt = '0'")
+    Try
+      h = Open(user:="guest")
+      Assert.False(h.Items()(4).Enabled)
+      Assert.False(h.Items()(5).Available)
+    Finally
+      sys.Execute_SQL("UPDATE tblFoodBank SET CreditApplyPrompt = '1'")
+    End Try
   End Sub
 
   <Fact>
@@ -72,12 +80,11 @@ Public Class JobTests
   <Fact>
   Public Sub MenuCommandsGoToHost()
     Dim h = Open(menu:="mnuQuery7")
-    Host.Fire(h.View, "OnCellClick", New DataGridViewCellEventArgs(1, 1))
-    h.Grid.ActiveRow = h.Grid.Rows.All(1)
     h.ClickItem("mnuQuery7")
+    Assert.Equal({"RClickMenu mnuQuery7 0"}, h.Events)
     h.Close()
     h = Open()
-    h.Grid.ActiveRow = h.Grid.Rows.All(1)
+    h.View.CurrentCell = h.View.Rows(1).Cells(1)
     h.ClickItem("OpenAgency")
     Assert.Equal({"RClickMenu OpenAgency 2"}, h.Events)
   End Sub
@@ -126,6 +133,25 @@ Public Class JobTests
     Dim h = Open()
     h.ClickItem("PrintReports14")
     Assert.Equal({"RClickReport  ({tblAgency.AgencyID} = 1 OR {tblAgency.AgencyID} = 2 OR {tblAgency.AgencyID} = 3 OR {tblAgency.AgencyID} = 4) |AgencyList.rpt"}, h.Events)
+  End Sub
+
+  <Fact>
+  Public Sub ReportsAndFeesRefuseTooManyOrNoRows()
+    Dim h = Open(sql:="SELECT a.AgencyID, a.AgencyName FROM tblAgency a, tblAgency b, tblAgency c, tblAgency d")
+    Using d As New Dialogs()
+      h.ClickItem("PrintReports14")
+      Assert.Equal({"Cannot process more than 200 records at a time!" & vbNewLine & vbNewLine & "Please unselect 56 records"}, d.Seen)
+    End Using
+    Assert.Empty(h.Events)
+    h.Close()
+    h = Open(menu:="mnuQuery7")
+    h.Grid.DisplayLayout.Bands(0).ColumnFilters("Selected").FilterConditions.Add(New Infragistics.Win.UltraWinGrid.FilterCondition(h.Grid.DisplayLayout.Bands(0).Columns(4), "Z"))
+    Using d As New Dialogs()
+      h.ClickItem("PrintReports14")
+      h.ClickItem("mnuQueryAgencyMembershipFee")
+      Assert.Equal({"No records selected cannot process reports!", "No Agencies selected cannot apply fees!"}, d.Seen)
+    End Using
+    Assert.Empty(h.Events)
   End Sub
 
   <Fact>
@@ -206,5 +232,107 @@ Public Class JobTests
     Assert.Equal(SystemColors.MenuHighlight, h.Grid.ActiveRow.Appearance.BackColor)
     Assert.Equal(Color.Empty, first.Appearance.BackColor)
     Assert.False(first.Selected)
+  End Sub
+
+  <Fact>
+  Public Sub HostCallsActOnTheGrid()
+    Dim h = Open()
+    Dim raised As New List(Of String)
+    AddHandler h.Ctl.Click, Sub() raised.Add("Click")
+    AddHandler h.Ctl.DblClick, Sub() raised.Add("DblClick")
+    Host.Fire(h.Ctl, "OnClick", EventArgs.Empty)
+    Host.Fire(h.Ctl, "OnDoubleClick", EventArgs.Empty)
+    Assert.Equal({"Click", "DblClick"}, raised)
+    h.Ctl.SelectAll()
+    Assert.Equal(4, h.Grid.Selected.Rows.Count)
+    h.Grid.DisplayLayout.Bands(0).Columns(0).Hidden = False
+    h.Ctl.HideIDs()
+    Assert.True(h.Grid.DisplayLayout.Bands(0).Columns(0).Hidden)
+    Dim path = IO.Path.Combine(Host.Files, "text.txt")
+    Assert.True(h.Ctl.SaveTextToFile("abc", path))
+    Assert.Equal("abc", IO.File.ReadAllText(path))
+    Assert.False(h.Ctl.SaveTextToFile("abc", IO.Path.Combine(Host.Files, "none", "text.txt")))
+    Using d As New Dialogs()
+      Assert.True(h.Ctl.Check_Security2("mnuActionsOPConfirm", True))
+      Assert.False(h.Ctl.Check_Security2("mnuOther", True))
+      h.Ctl.BackgroundImage = New Bitmap(1, 1)
+      Assert.Equal({"You do not have permission to access this function!", "Setting the background image of an Interop UserControl is not supported, please use a PictureBox instead."}, d.Seen)
+    End Using
+    h.Ctl.Terminate()
+    Assert.Null(h.Grid.DataSource)
+  End Sub
+
+  <Fact>
+  Public Sub RegistersAsActiveXControlAndRaisesLeave()
+    Dim t = GetType(WinGridInterop.InteropUserControl)
+    Dim key = "CLSID\{" & t.GUID.ToString().ToUpper() & "}\Control"
+    t.GetMethod("Register", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {t})
+    Assert.NotNull(Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(key))
+    t.GetMethod("Unregister", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {t})
+    Assert.Null(Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(key))
+    Dim h = Open()
+    Dim box As New TextBox
+    h.Form.Controls.Add(box)
+    box.Focus()
+    Application.DoEvents()
+    Dim raised As New List(Of String)
+    AddHandler h.Ctl.Leave, Sub() raised.Add("Leave")
+    AddHandler h.Ctl.Validated, Sub() raised.Add("Validated")
+    Host.Fire(h.View, "OnLostFocus", EventArgs.Empty)
+    Assert.Equal({"Leave", "Validated"}, raised)
+  End Sub
+
+  <Fact>
+  Public Sub SysServerRunsQueriesAndRaisesErrors()
+    Dim sys As New WinGridInterop.clsSYSServer
+    Assert.True(sys.OpenCon_SYS())
+    Assert.Equal(Host.Db, sys.Connect_String)
+    Dim table As DataTable = Nothing
+    Assert.True(sys.GetDataTable_SYS("SELECT FoodBankName FROM tblFoodBank", table))
+    Assert.Equal("RClickItems", table.TableName)
+    Assert.Equal("Sample Food Bank", table.Rows(0)(0))
+    Assert.True(sys.PutRst("SELECT FoodBankID, FoodBankName FROM tblFoodBank", Nothing, 1, ""))
+    Dim ex = Assert.ThrowsAny(Of Exception)(Function() sys.Execute_SQL("UPDATE tblNoSuchTable SET x = 1"))
+    Assert.Contains("tblNoSuchTable", ex.Message)
+    sys.Terminate()
+  End Sub
+
+  <Fact>
+  Public Sub RowLoopWalksChildrenHiddenRowsAndStopsOnCancel()
+    Dim data As New DataSet
+    Dim parent = data.Tables.Add("Parent")
+    parent.Columns.Add("ID", GetType(Integer))
+    Dim child = data.Tables.Add("Child")
+    child.Columns.Add("ID", GetType(Integer))
+    child.Columns.Add("ParentID", GetType(Integer))
+    parent.Rows.Add(1) : parent.Rows.Add(2) : parent.Rows.Add(3)
+    child.Rows.Add(11, 1) : child.Rows.Add(12, 1)
+    data.Relations.Add(parent.Columns(0), child.Columns(1))
+    Dim grid As New Infragistics.Win.UltraWinGrid.UltraGrid With {.DataSource = data}
+    grid.Rows.All(1).Hidden = True
+    Dim found As New List(Of String)
+    Dim cancelAt = 0
+    Dim onRow As WinGridInterop.clsRowLoop.RowFoundEventHandler = Sub(row As Infragistics.Win.UltraWinGrid.UltraGridRow, ByRef eventData As Object, ByRef cancel As Boolean, from As String)
+                                                       found.Add(CStr(row.Cells("ID").Value))
+                                                       cancel = row.Cells("ID").Value = cancelAt
+                                                     End Sub
+    Dim onEnd As WinGridInterop.clsRowLoop.EndOfRowsEventHandler = Sub(row As Infragistics.Win.UltraWinGrid.UltraGridRow, ByRef eventData As Object) found.Add("end")
+    AddHandler WinGridInterop.clsRowLoop.RowFound, onRow
+    AddHandler WinGridInterop.clsRowLoop.EndOfRows, onEnd
+    Try
+      Dim loopRows As New WinGridInterop.clsRowLoop
+      loopRows.LoopThroughRows(grid, Nothing, "test")
+      Assert.Equal({"1", "11", "12", "2", "3", "end"}, found)
+      found.Clear()
+      loopRows.LoopThroughRows(grid, Nothing, "test", IncludeChildren:=False, IgnoreHidden:=True)
+      Assert.Equal({"1", "3", "end"}, found)
+      found.Clear()
+      cancelAt = 11
+      loopRows.LoopThroughRows(grid, Nothing, "test")
+      Assert.Equal({"1", "11"}, found)
+    Finally
+      RemoveHandler WinGridInterop.clsRowLoop.RowFound, onRow
+      RemoveHandler WinGridInterop.clsRowLoop.EndOfRows, onEnd
+    End Try
   End Sub
 End Class
