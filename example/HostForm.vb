@@ -33,27 +33,27 @@ Public Class HostForm
     Grid.InitializeDataGridView(ConfigurationManager.AppSettings("Query"))
   End Sub
 
-  Private Sub Show(ByVal line As String)
+  Private Sub ShowEvent(ByVal line As String)
     Log.Items.Insert(0, line)
   End Sub
 
   Private Sub Grid_SendIGridID(ByVal id As Integer, ByVal gridName As String, ByVal currentSQL As Integer, ByVal bandIndex As Integer) Handles Grid.SendIGridID
-    Show($"SendIGridID: id {id}, grid {gridName}, SQL {currentSQL}, band {bandIndex}")
+    ShowEvent($"SendIGridID: id {id}, grid {gridName}, SQL {currentSQL}, band {bandIndex}")
   End Sub
 
   Private Sub Grid_RClickMenu(ByVal tag As String, ByVal id As Integer) Handles Grid.RClickMenu
-    Show($"RClickMenu: {tag}, id {id}")
+    ShowEvent($"RClickMenu: {tag}, id {id}")
   End Sub
 
   Private Sub Grid_RClickReport(ByVal filter As String, ByVal reportName As String) Handles Grid.RClickReport
-    Show($"RClickReport: {reportName} {filter}")
+    ShowEvent($"RClickReport: {reportName} {filter}")
   End Sub
 
   Private Sub Grid_ApplySpecialFee(ByVal filter As String) Handles Grid.ApplySpecialFee
-    Show($"ApplySpecialFee: {filter}")
+    ShowEvent($"ApplySpecialFee: {filter}")
   End Sub
 
   Private Sub Grid_SendRecordCount(ByVal count As Integer) Handles Grid.SendRecordCount
-    Show($"SendRecordCount: {count}")
+    ShowEvent($"SendRecordCount: {count}")
   End Sub
 End Class
