@@ -173,6 +173,10 @@ Public Class JobTests
     h.Key(Keys.Escape)
     h.Key(Keys.C, "c"c)
     Assert.Equal("Carter Mission", h.Ctl.GetCellValue("AgencyName"))
+    h.Key(Keys.A, "a"c)
+    Threading.Thread.Sleep(900)
+    h.Key(Keys.B, "b"c)
+    Assert.Equal("Baker Shelter", h.Ctl.GetCellValue("AgencyName"))
   End Sub
 
   <Fact>
