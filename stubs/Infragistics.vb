@@ -518,10 +518,8 @@ Namespace Infragistics.Win.UltraWinGrid
     End Function
 
     Public Function GetSibling(ByVal which As SiblingRow, Optional ByVal spanBands As Boolean = False) As UltraGridRow
-      Dim rows = m_Siblings.GetFilteredInNonGroupByRows()
-      If which = SiblingRow.First Then Return rows.FirstOrDefault()
-      Dim i = m_Siblings.All_.IndexOf(Me)
-      Return rows.FirstOrDefault(Function(r) m_Siblings.All_.IndexOf(r) > i)
+      Dim start = If(which = SiblingRow.First, 0, m_Siblings.All_.IndexOf(Me) + 1)
+      Return m_Siblings.All_.Skip(start).FirstOrDefault(Function(r) r.Band.PassesFilters(r))
     End Function
   End Class
 
