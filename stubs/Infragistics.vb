@@ -523,12 +523,31 @@ Namespace Infragistics.Win.UltraWinGrid
     End Function
   End Class
 
+  ' Raises Changed whenever rows are added or removed, so that the grid shows them selected.
   Public Class SelectedRowsCollection
-    Inherits List(Of UltraGridRow)
-    Public Shadows Sub AddRange(ByVal rows As UltraGridRow())
+    Inherits ObjectModel.Collection(Of UltraGridRow)
+    Friend Event Changed As MethodInvoker
+
+    Public Sub AddRange(ByVal rows As UltraGridRow())
       For Each r In rows
-        If Not Contains(r) Then Add(r)
+        If Not Contains(r) Then Items.Add(r)
       Next
+      RaiseEvent Changed()
+    End Sub
+
+    Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As UltraGridRow)
+      MyBase.InsertItem(index, item)
+      RaiseEvent Changed()
+    End Sub
+
+    Protected Overrides Sub RemoveItem(ByVal index As Integer)
+      MyBase.RemoveItem(index)
+      RaiseEvent Changed()
+    End Sub
+
+    Protected Overrides Sub ClearItems()
+      MyBase.ClearItems()
+      RaiseEvent Changed()
     End Sub
   End Class
 
@@ -619,7 +638,9 @@ Namespace Infragistics.Win.UltraWinGrid
         .EnableHeadersVisualStyles = False
       End With
       Controls.Add(m_View)
-      AddHandler m_View.CurrentCellChanged, Sub() If Not m_Showing AndAlso m_View.CurrentRow IsNot Nothing Then ActiveRow = DirectCast(m_View.CurrentRow.Tag, UltraGridRow)
+      AddHandler m_View.CurrentCellChanged, AddressOf View_CurrentCellChanged
+      AddHandler m_View.SelectionChanged, AddressOf View_SelectionChanged
+      AddHandler Selected.Rows.Changed, AddressOf ShowSelection
       AddHandler m_View.CellDoubleClick, AddressOf View_CellDoubleClick
       AddHandler m_View.CellPainting, AddressOf View_CellPainting
       AddHandler Appearance.Changed, AddressOf m_View.Invalidate
@@ -768,17 +789,46 @@ Namespace Infragistics.Win.UltraWinGrid
         vr.DefaultCellStyle.ForeColor = rows(i).Appearance.ForeColor
         vr.DefaultCellStyle.SelectionBackColor = If(rows(i) Is m_ActiveRow AndAlso Not active.BackColor.IsEmpty, active.BackColor, SystemColors.Highlight)
         vr.DefaultCellStyle.SelectionForeColor = If(rows(i) Is m_ActiveRow AndAlso Not active.ForeColor.IsEmpty, active.ForeColor, SystemColors.HighlightText)
-        vr.Selected = rows(i).Selected
       Next
       Dim index = rows.IndexOf(m_ActiveRow)
       Dim firstCol = band.Columns.Where(Function(c) Not c.Hidden).OrderBy(Function(c) c.Position).FirstOrDefault()
       If index >= 0 AndAlso firstCol IsNot Nothing Then m_View.CurrentCell = m_View.Rows(index).Cells(firstCol.Index)
       m_Showing = False
+      ShowSelection()
     End Sub
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
       RemoveHandler Appearance.Changed, AddressOf m_View.Invalidate
       MyBase.Dispose(disposing)
+    End Sub
+
+    ' The user's clicks and keys select rows in the view: a plain click leaves one row, Ctrl and Shift add.
+    Private Sub View_SelectionChanged(ByVal sender As Object, ByVal e As EventArgs)
+      If m_Showing Then Return
+      m_Showing = True
+      Selected.Rows.Clear()
+      Selected.Rows.AddRange(m_View.SelectedRows.Cast(Of DataGridViewRow).OrderBy(Function(r) r.Index).Select(Function(r) DirectCast(r.Tag, UltraGridRow)).ToArray())
+      m_Showing = False
+    End Sub
+
+    ' The user moved to another row: it becomes the active row, and the rows the user selected stay selected.
+    Private Sub View_CurrentCellChanged(ByVal sender As Object, ByVal e As EventArgs)
+      If m_Showing OrElse m_View.CurrentRow Is Nothing Then Return
+      Dim picked = Selected.Rows.ToArray()
+      ActiveRow = RowAt(m_View.CurrentRow.Index)
+      Selected.Rows.Clear()
+      Selected.Rows.AddRange(picked)
+    End Sub
+
+    ' Shows Selected.Rows in the view.
+    Private Sub ShowSelection()
+      If m_Showing Then Return
+      m_Showing = True
+      Dim picked As New HashSet(Of UltraGridRow)(Selected.Rows)
+      For Each vr As DataGridViewRow In m_View.Rows
+        vr.Selected = picked.Contains(DirectCast(vr.Tag, UltraGridRow))
+      Next
+      m_Showing = False
     End Sub
 
     ' A double click activates the row under the mouse, then reports it.

@@ -81,6 +81,21 @@ Public Class Host
     Fire(View, "OnColumnHeaderMouseClick", New DataGridViewCellMouseEventArgs(View.Columns(column).Index, -1, 0, 0, New MouseEventArgs(button, 1, 0, 0, 0)))
   End Sub
 
+  ' Clicks a row of the view with the mouse, holding ControlKey or ShiftKey where given; Mono reads them
+  ' from its X11 keyboard state.
+  Public Sub Click(ByVal row As Integer, Optional ByVal held As Keys = Keys.None)
+    Dim keyboard = Type.GetType("System.Windows.Forms.XplatUIX11, System.Windows.Forms").GetFields(BindingFlags.Static Or BindingFlags.NonPublic).First(Function(f) f.FieldType.Name = "X11Keyboard").GetValue(Nothing)
+    Dim state = DirectCast(keyboard.GetType().GetField("key_state_table", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(keyboard), Byte())
+    Dim rc = View.GetCellDisplayRectangle(1, row, False)
+    state(held) = &H80
+    Try
+      Fire(View, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0))
+      Fire(View, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0))
+    Finally
+      state(held) = 0
+    End Try
+  End Sub
+
   Public Function RowNames() As List(Of String)
     Return Grid.Rows.GetFilteredInNonGroupByRows().Select(Function(r) CStr(r.Cells("AgencyName").Value)).ToList()
   End Function

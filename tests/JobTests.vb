@@ -104,11 +104,17 @@ Public Class JobTests
   <Fact>
   Public Sub CopiesSelectedRowsToClipboard()
     Dim h = Open()
-    h.Grid.Selected.Rows.Add(h.Grid.Rows.All(2))
+    h.Click(0)
+    h.Click(2, Keys.ControlKey)
     h.ClickItem("Copy")
     Assert.Equal("AgencyName" & vbTab & "Balance" & vbTab & "JoinDate" & vbTab & "Selected" & vbTab & "ExtraColumn" & vbTab & vbCrLf &
                  "Abbot Pantry" & vbTab & "¤120.50" & vbTab & "01/15/2020" & vbTab & "Y" & vbTab & "0" & vbTab & vbCrLf &
                  "Abner Kitchen" & vbTab & "¤35.25" & vbTab & "11/30/2019" & vbTab & "N" & vbTab & "0" & vbTab & vbCrLf, Clipboard.GetText())
+    ' After Ctrl+A a plain click leaves that one row selected, in the view as in Selected.Rows.
+    h.Key(Keys.Control Or Keys.A)
+    h.Click(1)
+    Assert.Equal({h.View.Rows(1).Tag}, h.Grid.Selected.Rows)
+    Assert.Equal({h.View.Rows(1)}, h.View.SelectedRows.Cast(Of DataGridViewRow))
   End Sub
 
   <Fact>
