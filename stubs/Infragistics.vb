@@ -535,6 +535,12 @@ Namespace Infragistics.Win.UltraWinGrid
       RaiseEvent Changed()
     End Sub
 
+    ' Holds exactly the given rows, with one Changed.
+    Friend Sub SetRows(ByVal rows As UltraGridRow())
+      Items.Clear()
+      AddRange(rows)
+    End Sub
+
     Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As UltraGridRow)
       MyBase.InsertItem(index, item)
       RaiseEvent Changed()
@@ -806,8 +812,7 @@ Namespace Infragistics.Win.UltraWinGrid
     Private Sub View_SelectionChanged(ByVal sender As Object, ByVal e As EventArgs)
       If m_Showing Then Return
       m_Showing = True
-      Selected.Rows.Clear()
-      Selected.Rows.AddRange(m_View.SelectedRows.Cast(Of DataGridViewRow).OrderBy(Function(r) r.Index).Select(Function(r) DirectCast(r.Tag, UltraGridRow)).ToArray())
+      Selected.Rows.SetRows(m_View.SelectedRows.Cast(Of DataGridViewRow).OrderBy(Function(r) r.Index).Select(Function(r) DirectCast(r.Tag, UltraGridRow)).ToArray())
       m_Showing = False
     End Sub
 
@@ -816,8 +821,7 @@ Namespace Infragistics.Win.UltraWinGrid
       If m_Showing OrElse m_View.CurrentRow Is Nothing Then Return
       Dim picked = Selected.Rows.ToArray()
       ActiveRow = RowAt(m_View.CurrentRow.Index)
-      Selected.Rows.Clear()
-      Selected.Rows.AddRange(picked)
+      Selected.Rows.SetRows(picked)
     End Sub
 
     ' Shows Selected.Rows in the view.
