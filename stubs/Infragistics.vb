@@ -618,7 +618,7 @@ Namespace Infragistics.Win.UltraWinGrid
     Private m_DataSource As Object
     Private m_ActiveRow As UltraGridRow
     Private m_Showing As Boolean
-    Private ReadOnly m_View As New DataGridView
+    Private ReadOnly m_View As New GridView
     Private ReadOnly m_Filter As New ContextMenuStrip
 
     Public Event InitializeLayout As EventHandler(Of InitializeLayoutEventArgs)
@@ -645,6 +645,7 @@ Namespace Infragistics.Win.UltraWinGrid
       End With
       Controls.Add(m_View)
       AddHandler m_View.CurrentCellChanged, AddressOf View_CurrentCellChanged
+      AddHandler m_View.CellMouseDown, AddressOf View_CurrentCellChanged
       AddHandler m_View.SelectionChanged, AddressOf View_SelectionChanged
       AddHandler Selected.Rows.Changed, AddressOf ShowSelection
       AddHandler m_View.CellDoubleClick, AddressOf View_CellDoubleClick
@@ -816,7 +817,7 @@ Namespace Infragistics.Win.UltraWinGrid
       m_Showing = False
     End Sub
 
-    ' The user moved to another row: it becomes the active row, and the rows the user selected stay selected.
+    ' The user moved to or clicked a row: it becomes the active row, and the rows the user selected stay selected.
     Private Sub View_CurrentCellChanged(ByVal sender As Object, ByVal e As EventArgs)
       If m_Showing OrElse m_View.CurrentRow Is Nothing Then Return
       Dim picked = Selected.Rows.ToArray()
@@ -899,5 +900,23 @@ Namespace Infragistics.Win.UltraWinGrid
       ApplyView()
       RaiseEvent AfterRowFilterChanged(Me, New AfterRowFilterChangedEventArgs(filter))
     End Sub
+
+    ' Mono's DataGridView moves the current row and the selection on a right click, and opens its menu over the
+    ' headers too; the grid keeps both on a right click, and a header's right click offers its filter list alone.
+    Private Class GridView
+      Inherits DataGridView
+      Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
+        If e.Button <> MouseButtons.Right Then MyBase.OnMouseDown(e)
+      End Sub
+
+      Protected Overrides Sub WndProc(ByRef m As Message)
+        Const WM_CONTEXTMENU = &H7B
+        If m.Msg = WM_CONTEXTMENU Then
+          Dim at = PointToClient(New Point(m.LParam.ToInt32() And &HFFFF, m.LParam.ToInt32() >> 16))
+          If HitTest(at.X, at.Y).Type = DataGridViewHitTestType.ColumnHeader Then Return
+        End If
+        MyBase.WndProc(m)
+      End Sub
+    End Class
   End Class
 End Namespace

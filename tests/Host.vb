@@ -78,19 +78,25 @@ Public Class Host
   End Sub
 
   Public Sub HeaderClick(ByVal column As String, Optional ByVal button As MouseButtons = MouseButtons.Left)
-    Fire(View, "OnColumnHeaderMouseClick", New DataGridViewCellMouseEventArgs(View.Columns(column).Index, -1, 0, 0, New MouseEventArgs(button, 1, 0, 0, 0)))
+    Press(View.GetCellDisplayRectangle(View.Columns(column).Index, -1, False), Keys.None, button)
   End Sub
 
-  ' Clicks a row of the view with the mouse, holding ControlKey or ShiftKey where given; Mono reads them
-  ' from its X11 keyboard state.
-  Public Sub Click(ByVal row As Integer, Optional ByVal held As Keys = Keys.None)
+  Public Sub Click(ByVal row As Integer, Optional ByVal held As Keys = Keys.None, Optional ByVal button As MouseButtons = MouseButtons.Left)
+    Press(View.GetCellDisplayRectangle(1, row, False), held, button)
+  End Sub
+
+  ' Presses and releases a mouse button in the middle of a place on the view, through the window messages the
+  ' window system sends, holding ControlKey or ShiftKey where given; Mono reads them from its X11 keyboard state.
+  Private Sub Press(ByVal place As Rectangle, ByVal held As Keys, ByVal button As MouseButtons)
     Dim keyboard = Type.GetType("System.Windows.Forms.XplatUIX11, System.Windows.Forms").GetFields(BindingFlags.Static Or BindingFlags.NonPublic).First(Function(f) f.FieldType.Name = "X11Keyboard").GetValue(Nothing)
     Dim state = DirectCast(keyboard.GetType().GetField("key_state_table", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(keyboard), Byte())
-    Dim rc = View.GetCellDisplayRectangle(1, row, False)
+    Dim send = Type.GetType("System.Windows.Forms.XplatUI, System.Windows.Forms").GetMethod("SendMessage", BindingFlags.Static Or BindingFlags.NonPublic, Nothing, {GetType(Message).MakeByRefType()}, Nothing)
+    Dim down = If(button = MouseButtons.Right, &H204, &H201) ' WM_RBUTTONDOWN (MK_RBUTTON 2) or WM_LBUTTONDOWN (MK_LBUTTON 1); up is the next
+    Dim at = New IntPtr((place.Y + place.Height \ 2) << 16 Or (place.X + place.Width \ 2))
     state(held) = &H80
     Try
-      Fire(View, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0))
-      Fire(View, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, rc.X + 5, rc.Y + 5, 0))
+      send.Invoke(Nothing, {Message.Create(View.Handle, down, New IntPtr(If(down = &H204, 2, 1)), at)})
+      send.Invoke(Nothing, {Message.Create(View.Handle, down + 1, IntPtr.Zero, at)})
     Finally
       state(held) = 0
     End Try

@@ -106,6 +106,10 @@ Public Class JobTests
     Dim h = Open()
     h.Click(0)
     h.Click(2, Keys.ControlKey)
+    ' The menu opens on a right click, which leaves the selection and the active row as they are.
+    h.Click(0, button:=MouseButtons.Right)
+    Assert.True(h.Menu.Visible)
+    Assert.Equal("Abner Kitchen", h.Ctl.GetCellValue("AgencyName"))
     h.ClickItem("Copy")
     Assert.Equal("AgencyName" & vbTab & "Balance" & vbTab & "JoinDate" & vbTab & "Selected" & vbTab & "ExtraColumn" & vbTab & vbCrLf &
                  "Abbot Pantry" & vbTab & "¤120.50" & vbTab & "01/15/2020" & vbTab & "Y" & vbTab & "0" & vbTab & vbCrLf &
@@ -201,19 +205,29 @@ Public Class JobTests
   <Fact>
   Public Sub FiltersColourHeadersAndClearButtonResets()
     Dim h = Open()
-    h.HeaderClick("Selected", MouseButtons.Right)
-    Dim strip = GetType(Infragistics.Win.UltraWinGrid.UltraGrid).GetField("m_Filter", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(h.Grid)
-    Dim item = DirectCast(strip, ContextMenuStrip).Items.Cast(Of ToolStripItem).First(Function(i) i.Text = "N")
+    h.Click(1)
+    h.HeaderClick("AgencyName", MouseButtons.Right)
+    Dim strip = DirectCast(GetType(Infragistics.Win.UltraWinGrid.UltraGrid).GetField("m_Filter", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(h.Grid), ContextMenuStrip)
+    Assert.True(strip.Visible)
+    Assert.False(h.Menu.Visible)
+    Dim item = strip.Items.Cast(Of ToolStripItem).First(Function(i) i.Text = "Abbot Pantry")
     Host.Fire(strip, "OnItemClicked", New ToolStripItemClickedEventArgs(item))
-    Assert.Equal({"Baker Shelter", "Abner Kitchen"}, h.RowNames())
-    Dim header = h.Grid.DisplayLayout.Bands(0).Columns(4).Header.Appearance
+    Assert.Equal({"Abbot Pantry"}, h.RowNames())
+    Dim header = h.Grid.DisplayLayout.Bands(0).Columns(1).Header.Appearance
     Assert.Equal(SystemColors.MenuHighlight, header.BackColor)
-    Assert.Equal({4, 2}, h.Counts)
+    Assert.Equal({4, 1}, h.Counts)
     Assert.True(IO.File.Exists(IO.Path.Combine(Host.Files, "Agencies1.ugd")))
+    ' The filter hid the active row: a click on the row left activates it, and a command on it reaches the host.
+    Using d As New Dialogs()
+      h.Click(0)
+      h.ClickItem("OpenAgency")
+      Assert.Empty(d.Seen)
+    End Using
+    Assert.Equal({"RClickMenu OpenAgency 1"}, h.Events)
     Host.Fire(h.Ctl.Controls.OfType(Of Button).First(), "OnClick", EventArgs.Empty)
     Assert.Equal(4, h.RowNames().Count)
     Assert.Equal(Color.Empty, header.BackColor)
-    Assert.Equal({4, 2, 4}, h.Counts)
+    Assert.Equal({4, 1, 4}, h.Counts)
   End Sub
 
   <Fact>
