@@ -340,7 +340,7 @@ Partial Public Class InteropUserControl
       For Each uColumn As UltraGridColumn In uBand.Columns
         Dim str As String = uColumn.Header.Caption
         'ID Columns hide
-        If (UCase(str.Substring(str.Length - 2, 2)) = "ID") And (UCase(str) <> "PALLET ID") Then
+        If (UCase(Strings.Right(str, 2)) = "ID") And (UCase(str) <> "PALLET ID") Then
           uColumn.Hidden = True
         End If
       Next
@@ -459,6 +459,7 @@ Proc_Error:
       pDataSet.Dispose()
       bindingSource1.Dispose()
       objRowSearch.Terminate()
+      gobjDataServer.Terminate()
     End If
 
 
@@ -517,7 +518,7 @@ Proc_Error:
   End Sub
 
   'Save text to a text file
-  Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Boolean
+  Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
     Dim bAns As Boolean = False
     Dim objReader As System.IO.StreamWriter
     Try
@@ -755,6 +756,7 @@ Proc_Error:
 
 
   Private Sub UltraGrid1_InitializeLayout(ByVal sender As Object, ByVal e As Infragistics.Win.UltraWinGrid.InitializeLayoutEventArgs) Handles UltraGrid1.InitializeLayout
+    RemoveHandler Me.ContextMenuStrip1.Opening, AddressOf Me.cms_Opening
     AddHandler Me.ContextMenuStrip1.Opening, New System.ComponentModel.CancelEventHandler(AddressOf Me.cms_Opening)
 
     If System.IO.File.Exists(strFilesPath & "\" & strGridCaption & lngCurrentSQL & ".ugd") = True Then
@@ -798,7 +800,7 @@ Proc_Error:
     SetFormat()
 
     Me.UltraGrid1.ActiveRow = Me.UltraGrid1.GetRow(ChildRow.First)
-    Me.UltraGrid1.ActiveRow.Selected = True
+    If Me.UltraGrid1.ActiveRow IsNot Nothing Then Me.UltraGrid1.ActiveRow.Selected = True
 
 
     cmdAction.Top = Me.Top - 17
@@ -808,6 +810,7 @@ Proc_Error:
     '**************************************************************************************
 
 
+    If tooltip IsNot Nothing Then tooltip.Dispose()
     tooltip = New System.Windows.Forms.ToolTip()
 
 
@@ -816,6 +819,7 @@ Proc_Error:
 
     timer.Interval = 400
     '####################################################################################
+    RemoveHandler timer.Tick, AddressOf OnTimerTick
     AddHandler timer.Tick, AddressOf OnTimerTick
     '####################################################################################
     msg = String.Empty
@@ -1250,11 +1254,12 @@ ExitFind:
   Private Sub UltraGrid1_MouseLeaveElement(ByVal sender As Object, ByVal e As Infragistics.Win.UIElementEventArgs) Handles UltraGrid1.MouseLeaveElement
     If Not e.Element.GetType().Equals(GetType(Infragistics.Win.UltraWinGrid.CellUIElement)) Then Return
     timer.[Stop]()
-    If tooltip IsNot Nothing Then tooltip.SetToolTip(Me, String.Empty)
+    If tooltip IsNot Nothing Then tooltip.SetToolTip(Me.UltraGrid1, String.Empty)
   End Sub
 
   Private Sub CreateToolTipMessage(ByVal cell As UltraGridCell)
     On Error Resume Next
+    msg = String.Empty
 
     If cell.Band.Index = 0 Then
 

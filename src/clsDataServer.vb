@@ -22,6 +22,7 @@ Dim strErr As String
 
 On Error GoTo LocalError
 
+    If conData IsNot Nothing AndAlso conData.State = 1 Then conData.Close()
     conData = New ADODB.Connection
     With conData
         .ConnectionString = gstrConnectData
@@ -79,6 +80,7 @@ Friend Shared Function RecordsetToTable(ByVal rs As ADODB.Recordset, ByVal strNa
     Return dt
 End Function
 Public Sub Terminate()
+    If conData IsNot Nothing AndAlso conData.State = 1 Then conData.Close()
     Finalize()
 End Sub
 End Class

@@ -72,6 +72,7 @@ Public Class clsExtendedMatching
     End Sub
 
     Public Sub Terminate()
+        RowLoop = Nothing
         Finalize()
     End Sub
 

@@ -24,11 +24,14 @@ Public Class clsRowLoop
             Exit Sub
         End If
         
-        ' With no start row, the walk begins at the grid's first row.
+        ' With no start row, the walk begins at the grid's first row; a grid with no rows gives no walk.
         If StartingRow Is Nothing Then
             rowCurrent = grid.GetRow(ChildRow.First)
         Else
             rowCurrent = StartingRow
+        End If
+        If rowCurrent Is Nothing Then
+            Exit Sub
         End If
 
         Err.Clear()
@@ -82,6 +85,7 @@ L0:
             End If
 
             If rowCurrent.HasNextSibling(SpanBands) Then
+                Err.Clear()
                 rowCurrent = rowCurrent.GetSibling(SiblingRow.Next, SpanBands)
                 ' Errors are resumed, so a failed move to the next sibling is detected here and
                 ' ends this level.

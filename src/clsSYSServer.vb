@@ -38,6 +38,7 @@ On Error GoTo LocalError
 ' rather than this application's own settings.
 strDBPath = GetSetting("TALNORELDataServer", "Settings", "SYSDBPath")
     gstrConnectSYS = strDBPath
+    If conSYS IsNot Nothing AndAlso conSYS.State = 1 Then conSYS.Close()
     conSYS = New ADODB.Connection
     With conSYS
         .ConnectionString = gstrConnectSYS
@@ -82,11 +83,12 @@ On Error GoTo LocalError
     ' Opening the recordset runs strSQL on the shared connection.
     rstData.Open(strSQL, conSYS)
 
-    For intNdx = 1 To intFields
+    For intNdx = 0 To intFields - 1
         Debug.Print(rstData.Fields(intNdx).Name)
     Next intNdx
 
     rstData.Update()
+    rstData.Close()
 
     PutRst = True
 Exit Function
@@ -163,6 +165,7 @@ LocalError:
 End Function
 
 Public Sub Terminate()
+    If conSYS IsNot Nothing AndAlso conSYS.State = 1 Then conSYS.Close()
     Finalize()
 End Sub
 End Class

@@ -14,6 +14,17 @@ Namespace ADODB
       Db = New MySqlConnection(builder.ConnectionString)
       Db.Open()
     End Sub
+
+    ' 1 (adStateOpen) while open, else 0 (adStateClosed).
+    Public ReadOnly Property State As Integer
+      Get
+        Return If(Db IsNot Nothing AndAlso Db.State = System.Data.ConnectionState.Open, 1, 0)
+      End Get
+    End Property
+
+    Public Sub Close()
+      Db.Close()
+    End Sub
   End Class
 
   Public Class Field
@@ -97,6 +108,12 @@ Namespace ADODB
     Public Sub MoveNext()
       If EOF Then Throw New InvalidOperationException("Either BOF or EOF is True.")
       Position += 1
+    End Sub
+
+    Public Sub Close()
+      Names.Clear()
+      Rows.Clear()
+      Position = 0
     End Sub
 
     ' Field values are read-only here, so there are no pending changes to write.

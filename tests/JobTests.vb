@@ -93,6 +93,8 @@ Public Class JobTests
   Public Sub EmptyGridSendsOnlyShowComplete()
     Dim h = Open(sql:="SELECT AgencyID, AgencyName FROM tblAgency WHERE AgencyID < 0")
     Assert.Null(h.Grid.ActiveRow)
+    ' The layout handler runs to its end on an empty grid, so the cell tooltip is set up.
+    Assert.NotNull(GetType(WinGridInterop.InteropUserControl).GetField("tooltip", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(h.Ctl))
     h.ClickItem("ShowComplete")
     Assert.Equal({"RClickMenu ShowComplete 0"}, h.Events)
     Using d As New Dialogs()
@@ -187,6 +189,10 @@ Public Class JobTests
     Threading.Thread.Sleep(900)
     h.Key(Keys.B, "b"c)
     Assert.Equal("Baker Shelter", h.Ctl.GetCellValue("AgencyName"))
+    ' A reload drops the old matcher, whose "b" would otherwise pick Baker Shelter when "c" is typed.
+    h.Ctl.InitializeDataGridViewBak("SELECT AgencyID, AgencyName FROM tblAgency")
+    h.Key(Keys.C, "c"c)
+    Assert.Equal("Carter Mission", h.Ctl.GetCellValue("AgencyName"))
   End Sub
 
   <Fact>
@@ -270,6 +276,7 @@ Public Class JobTests
     h.Ctl.SelectAll()
     Assert.Equal(4, h.Grid.Selected.Rows.Count)
     h.Grid.DisplayLayout.Bands(0).Columns(0).Hidden = False
+    h.Grid.DisplayLayout.Bands(0).Columns(5).Header.Caption = "X"
     h.Ctl.HideIDs()
     Assert.True(h.Grid.DisplayLayout.Bands(0).Columns(0).Hidden)
     Dim path = IO.Path.Combine(Host.Files, "text.txt")
@@ -315,7 +322,7 @@ Public Class JobTests
     Assert.True(sys.GetDataTable_SYS("SELECT FoodBankName FROM tblFoodBank", table))
     Assert.Equal("RClickItems", table.TableName)
     Assert.Equal("Sample Food Bank", table.Rows(0)(0))
-    Assert.True(sys.PutRst("SELECT FoodBankID, FoodBankName FROM tblFoodBank", Nothing, 1, ""))
+    Assert.True(sys.PutRst("SELECT FoodBankID, FoodBankName FROM tblFoodBank", Nothing, 2, ""))
     Dim ex = Assert.ThrowsAny(Of Exception)(Function() sys.Execute_SQL("UPDATE tblNoSuchTable SET x = 1"))
     Assert.Contains("tblNoSuchTable", ex.Message)
     sys.Terminate()
