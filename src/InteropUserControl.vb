@@ -520,11 +520,11 @@ Proc_Error:
   'Save text to a text file
   Public Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
     Dim bAns As Boolean = False
-    Dim objReader As System.IO.StreamWriter
+    Dim objWriter As System.IO.StreamWriter
     Try
-      objReader = New System.IO.StreamWriter(FullPath)
-      objReader.Write(strData)
-      objReader.Close()
+      objWriter = New System.IO.StreamWriter(FullPath)
+      objWriter.Write(strData)
+      objWriter.Close()
       bAns = True
     Catch Ex As Exception
       ErrInfo = Ex.Message
@@ -1198,11 +1198,11 @@ ExitFind:
   Public Sub Grid_Excel()
     'Create "Build.xls" spreadsheet, if does not exists
     UltraGridExcelExporter1.Export(UltraGrid1, (strFilesPath + "\Build.xls"))
-    Dim stubExcel As Object
-    stubExcel = CreateObject("Excel.Application")
-    stubExcel.Workbooks.open((strFilesPath + "\Build.xls"))
-    stubExcel.Visible = True
-    stubExcel = Nothing
+    Dim objExcel As Object
+    objExcel = CreateObject("Excel.Application")
+    objExcel.Workbooks.open((strFilesPath + "\Build.xls"))
+    objExcel.Visible = True
+    objExcel = Nothing
 
   End Sub
 

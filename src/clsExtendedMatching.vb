@@ -90,7 +90,7 @@ Public Class clsExtendedMatching
             Exit Sub
         End If
         
-        On Error GoTo L0
+        On Error GoTo LocalError
 
         ' Whenever EventData is not a column there is nothing to compare, so Cancel stops the walk
         ' at its first row.
@@ -130,7 +130,7 @@ Public Class clsExtendedMatching
         Exit Sub
 
 ' Any error reading or comparing the cell ends the walk at this row and leaves m_bFound unchanged.
-L0:
+LocalError:
         'ignore conversion errors
         Cancel = True
     End Sub

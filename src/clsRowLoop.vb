@@ -18,7 +18,7 @@ Public Class clsRowLoop
         Dim rowCurrent As UltraGridRow
 
         ' Any error ends the walk silently, without raising EndOfRows.
-        On Error GoTo L0
+        On Error GoTo LocalError
         
         If grid Is Nothing Then
             Exit Sub
@@ -42,7 +42,7 @@ Public Class clsRowLoop
 
         Exit Sub
 
-L0:
+LocalError:
         Err.Clear()
     End Sub
 
