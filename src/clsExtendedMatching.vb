@@ -140,7 +140,7 @@ LocalError:
         Select Case Keycode
             ' These key codes clear the search string so the next typed character starts a fresh
             ' search; other codes leave it as it is.
-            Case 8, 9, 27, 33, 34, 37 To 40
+            Case Keys.Back, Keys.Tab, Keys.Escape, Keys.PageUp, Keys.PageDown, Keys.Left To Keys.Down
                 m_strStringToFind = ""
             Case Else
         End Select
@@ -162,7 +162,7 @@ LocalError:
         Select Case KeyAscii
             ' These characters clear the search and return before any timing is recorded, so the
             ' next key starts a new string.
-            Case ChrW(8), ChrW(27)
+            Case ChrW(Keys.Back), ChrW(Keys.Escape)
                 m_strStringToFind = ""
                 Exit Sub
             Case Else
@@ -256,11 +256,11 @@ LocalError:
 
     Public Property CaseSensitive() As Boolean
         Get
-            ' Text comparison counts as not case-sensitive; the 0 or 1 converts to False or True.
+            ' Text comparison counts as not case-sensitive.
             If m_CompareMethod = vbTextCompare Then
-                CaseSensitive = 0
+                CaseSensitive = False
             Else
-                CaseSensitive = 1
+                CaseSensitive = True
             End If
         End Get
         Set(ByVal Value As Boolean)
