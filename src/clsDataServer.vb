@@ -22,7 +22,7 @@ Dim strErr As String
 
 On Error GoTo LocalError
 
-    If conData IsNot Nothing AndAlso conData.State = 1 Then conData.Close()
+    If conData IsNot Nothing AndAlso conData.State = ADODB.ObjectStateEnum.adStateOpen Then conData.Close()
     conData = New ADODB.Connection
     With conData
         .ConnectionString = gstrConnectData
@@ -43,7 +43,7 @@ Public Function GetDataTable(ByVal strSQL As String) As DataTable
 
     Dim rs As New ADODB.Recordset
     ' Returns the rows of strSQL in a table named after this server.
-    rs.Open(strSQL, conData, 0, 1, 0)
+    rs.Open(strSQL, conData, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly, 0)
     Return RecordsetToTable(rs, OBJNAME)
 
 End Function
@@ -52,7 +52,7 @@ Public Function GetDataADODB(ByVal strSQL As String, ByVal strGridName As String
     Dim rs As New ADODB.Recordset
     Dim ds As New DataSet
     ' The grid's rows land in one table named after the grid.
-    rs.Open(strSQL, conData, 0, 1, 0)
+    rs.Open(strSQL, conData, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly, 0)
     ds.Tables.Add(RecordsetToTable(rs, strGridName))
     Return ds
 
@@ -80,7 +80,7 @@ Friend Shared Function RecordsetToTable(ByVal rs As ADODB.Recordset, ByVal strNa
     Return dt
 End Function
 Public Sub Terminate()
-    If conData IsNot Nothing AndAlso conData.State = 1 Then conData.Close()
+    If conData IsNot Nothing AndAlso conData.State = ADODB.ObjectStateEnum.adStateOpen Then conData.Close()
     Finalize()
 End Sub
 End Class

@@ -38,7 +38,7 @@ On Error GoTo LocalError
 ' rather than this application's own settings.
 strDBPath = GetSetting("TALNORELDataServer", "Settings", "SYSDBPath")
     gstrConnectSYS = strDBPath
-    If conSYS IsNot Nothing AndAlso conSYS.State = 1 Then conSYS.Close()
+    If conSYS IsNot Nothing AndAlso conSYS.State = ADODB.ObjectStateEnum.adStateOpen Then conSYS.Close()
     conSYS = New ADODB.Connection
     With conSYS
         .ConnectionString = gstrConnectSYS
@@ -77,8 +77,8 @@ On Error GoTo LocalError
 
     Dim rstData As New ADODB.Recordset
 
-        rstData.CursorType = 1
-        rstData.LockType = 3 ' LockTypeEnum
+        rstData.CursorType = ADODB.CursorTypeEnum.adOpenKeyset
+        rstData.LockType = ADODB.LockTypeEnum.adLockOptimistic
 
     ' Opening the recordset runs strSQL on the shared connection.
     rstData.Open(strSQL, conSYS)
@@ -118,7 +118,7 @@ Public Function GetDataTable_SYS(ByVal strSQL As String, ByRef dtData As DataTab
     Dim rs As New ADODB.Recordset
     ' Returns:
     '   True     : Success.
-    rs.Open(strSQL, conSYS, 0, 1, 0)
+    rs.Open(strSQL, conSYS, ADODB.CursorTypeEnum.adOpenForwardOnly, ADODB.LockTypeEnum.adLockReadOnly, 0)
     ds = New DataSet()
     ' The open ADO recordset is copied into a new DataSet table named RClickItems, and dtData
     ' receives that table through its ByRef parameter.
@@ -145,8 +145,8 @@ Execute_SQL = False
 On Error GoTo LocalError
 
 Dim rs As New ADODB.Recordset
-rs.CursorType = 1
-rs.LockType = 3
+rs.CursorType = ADODB.CursorTypeEnum.adOpenKeyset
+rs.LockType = ADODB.LockTypeEnum.adLockOptimistic
 ' The statement runs when the recordset opens; nothing is read back, and True is returned only if
 ' no error occurred.
 rs.Open(strSQL, conSYS)
@@ -165,7 +165,7 @@ LocalError:
 End Function
 
 Public Sub Terminate()
-    If conSYS IsNot Nothing AndAlso conSYS.State = 1 Then conSYS.Close()
+    If conSYS IsNot Nothing AndAlso conSYS.State = ADODB.ObjectStateEnum.adStateOpen Then conSYS.Close()
     Finalize()
 End Sub
 End Class

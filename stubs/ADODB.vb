@@ -4,6 +4,21 @@ Imports System.Text.RegularExpressions
 Imports MySqlConnector
 
 Namespace ADODB
+  Public Enum CursorTypeEnum
+    adOpenForwardOnly = 0
+    adOpenKeyset = 1
+  End Enum
+
+  Public Enum LockTypeEnum
+    adLockReadOnly = 1
+    adLockOptimistic = 3
+  End Enum
+
+  Public Enum ObjectStateEnum
+    adStateClosed = 0
+    adStateOpen = 1
+  End Enum
+
   Public Class Connection
     Public Property ConnectionString As String
     Public Property ConnectionTimeout As Integer = 15
@@ -15,10 +30,9 @@ Namespace ADODB
       Db.Open()
     End Sub
 
-    ' 1 (adStateOpen) while open, else 0 (adStateClosed).
-    Public ReadOnly Property State As Integer
+    Public ReadOnly Property State As ObjectStateEnum
       Get
-        Return If(Db IsNot Nothing AndAlso Db.State = System.Data.ConnectionState.Open, 1, 0)
+        Return If(Db IsNot Nothing AndAlso Db.State = System.Data.ConnectionState.Open, ObjectStateEnum.adStateOpen, ObjectStateEnum.adStateClosed)
       End Get
     End Property
 
@@ -63,8 +77,8 @@ Namespace ADODB
   End Class
 
   Public Class Recordset
-    Public Property CursorType As Integer
-    Public Property LockType As Integer
+    Public Property CursorType As CursorTypeEnum
+    Public Property LockType As LockTypeEnum
     Friend ReadOnly Names As New List(Of String)
     Friend ReadOnly Rows As New List(Of Object())
     Friend Position As Integer
