@@ -349,9 +349,7 @@ Partial Public Class InteropUserControl
 
   Public Function GetCellValue(ByVal strCellName As String)
 
-    Dim objCellValue As Object
-    objCellValue = Me.UltraGrid1.ActiveRow.Cells(strCellName).Value
-    Return objCellValue
+    Return Me.UltraGrid1.ActiveRow.Cells(strCellName).Value
 
   End Function
 
@@ -974,7 +972,7 @@ Proc_Error:
           'Add Selected Columns
           For Each uc1 In Me.UltraGrid1.Selected.Rows(0).Band.Columns
             If Me.UltraGrid1.Selected.Rows(0).Band.Columns(uc1.Index).Hidden = False Then
-              strText = strText & CStr(Me.UltraGrid1.Selected.Rows(0).Band.Columns(uc1.Index).Header.Caption) & vbTab
+              strText = strText & Me.UltraGrid1.Selected.Rows(0).Band.Columns(uc1.Index).Header.Caption & vbTab
             End If
           Next
 
@@ -1022,7 +1020,6 @@ Proc_Error:
 
   Private Sub UltraGrid1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles UltraGrid1.KeyDown
     Static strLastSearch As String
-    Dim e1 As DoubleClickRowEventArgs
 
     On Error Resume Next
 
@@ -1070,7 +1067,7 @@ StartSearch:
 
           If cell.Column.Hidden = False Then
             If IsDBNull(cell.Value) = False Then
-              Dim strCellValue As String = CType((cell.Value), String)
+              Dim strCellValue As String = CType(cell.Value, String)
 
               REM case insensitive
               If InStr(1, LCase(strCellValue), LCase(strSearch)) Then
@@ -1136,10 +1133,10 @@ ExitFind:
     If e.KeyValue = System.Windows.Forms.Keys.Enter Then
 
 
-      UltraGrid1_DoubleClickRow(sender, e1)
+      UltraGrid1_DoubleClickRow(sender, Nothing)
 
     Else
-      objRowSearch.ProcessKeycode((e.KeyCode))
+      objRowSearch.ProcessKeycode(e.KeyCode)
 
     End If
     '========================================================================================================================
@@ -1149,7 +1146,7 @@ ExitFind:
   Private Sub UltraGrid1_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles UltraGrid1.KeyPress
 
     On Error Resume Next
-    objRowSearch.ProcessKeypress((Me.UltraGrid1), e.KeyChar, strGridName)
+    objRowSearch.ProcessKeypress(Me.UltraGrid1, e.KeyChar, strGridName)
 
   End Sub
 
@@ -1197,10 +1194,10 @@ ExitFind:
   'Send the Grid to an Excel spreadsheet
   Public Sub Grid_Excel()
     'Create "Build.xls" spreadsheet, if does not exists
-    UltraGridExcelExporter1.Export(UltraGrid1, (strFilesPath + "\Build.xls"))
+    UltraGridExcelExporter1.Export(UltraGrid1, strFilesPath + "\Build.xls")
     Dim objExcel As Object
     objExcel = CreateObject("Excel.Application")
-    objExcel.Workbooks.open((strFilesPath + "\Build.xls"))
+    objExcel.Workbooks.open(strFilesPath + "\Build.xls")
     objExcel.Visible = True
     objExcel = Nothing
 
@@ -1306,7 +1303,6 @@ ExitFind:
   Private Sub cmdAction_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAction.Click
     On Error Resume Next
 
-    Dim str As System.String = ""
     Cursor.Current = Cursors.WaitCursor
 
     REM CLEAR ALL THE FILTERS ========================
@@ -1327,7 +1323,7 @@ ExitFind:
     intRecordCount = UltraGrid1.Rows.FilteredInRowCount
     RaiseEvent SendRecordCount(intRecordCount)
 
-    CompletefilterString = str
+    CompletefilterString = ""
 
     Cursor.Current = Cursors.Default
 

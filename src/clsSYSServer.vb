@@ -113,7 +113,6 @@ Public Function GetDataTable_SYS(ByVal strSQL As String, ByRef dtData As DataTab
     ' Accepts:
     '   strSQL   : A string variable containing a valid SQL statement.
 
-    Dim dta As New System.Data.OleDb.OleDbDataAdapter
     Dim ds As DataSet
     Dim rs As New ADODB.Recordset
     ' Returns:
